@@ -117,12 +117,11 @@ Partial Public Class MainWindow
 
         Try
             ' Set the file pointer to the start byte
-            Dim lowPart As Integer = CInt(startByte And &HFFFFFFFFL)
+            Dim lowPart As UInteger = CUInt(startByte And &HFFFFFFFFL)
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
-            Dim highPartPtr As New IntPtr(highPart)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPartPtr, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 Return Nothing
@@ -170,12 +169,11 @@ Partial Public Class MainWindow
 
         Try
             ' Set the file pointer to the start byte
-            Dim lowPart As Integer = CInt(startByte And &HFFFFFFFFL)
+            Dim lowPart As UInteger = CUInt(startByte And &HFFFFFFFFL)
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
-            Dim highPartPtr As New IntPtr(highPart)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPartPtr, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to write data.5", MsgBoxStyle.OkOnly, "Error")
@@ -231,12 +229,11 @@ Partial Public Class MainWindow
 
         Try
             ' Set the file pointer
-            Dim lowPart As Integer = CInt(startByte And &HFFFFFFFFL)
+            Dim lowPart As UInteger = CUInt(startByte And &HFFFFFFFFL)
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
-            Dim highPartPtr As New IntPtr(highPart)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPartPtr, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to set write position.", MsgBoxStyle.OkOnly, "Error")
@@ -313,7 +310,7 @@ Partial Public Class MainWindow
     ''' diskpart exits, then deletes the temporary script.
     ''' </summary>
     Private Sub DiskPartClean(physicalDriveNumber As Integer)
-        Dim cmd As String = $"select disk {physicalDriveNumber} clean exit"
+        Dim cmd As String = $"select disk {physicalDriveNumber}{vbCrLf}clean{vbCrLf}exit"
         Dim scriptPath As String = System.IO.Path.GetTempFileName()
         File.WriteAllText(scriptPath, cmd)
 
@@ -357,23 +354,24 @@ Partial Public Class MainWindow
     End Sub
 
     Public Sub EnableAll()
-        Dim DataRows As Integer
-        Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
-        Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
-        Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
-        Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
-        Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
-        Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
-        Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
-        Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
+        For DataRows As Integer = 0 To Me.DataRows - 1
+            Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
+            Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
+            Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
+            Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
+            Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
+            Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
+            Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
+            Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
 
-        TextBoxDictionary(textBoxInputName).IsEnabled = True
-        TextBoxDictionary(textBoxOutputName).IsEnabled = True
-        ComboBoxDictionary(comboBoxTypeName).IsEnabled = True
-        TextBoxDictionary(textBoxWidthName).IsEnabled = True
-        TextBoxDictionary(textBoxHeightName).IsEnabled = True
-        CheckBoxDictionary(checkBoxCropName).IsEnabled = True
-        TextBoxDictionary(textBoxAliasName).IsEnabled = True
+            TextBoxDictionary(textBoxInputName).IsEnabled = True
+            TextBoxDictionary(textBoxOutputName).IsEnabled = True
+            ComboBoxDictionary(comboBoxTypeName).IsEnabled = True
+            TextBoxDictionary(textBoxWidthName).IsEnabled = True
+            TextBoxDictionary(textBoxHeightName).IsEnabled = True
+            CheckBoxDictionary(checkBoxCropName).IsEnabled = True
+            TextBoxDictionary(textBoxAliasName).IsEnabled = True
+        Next
 
         BtAddFile.IsEnabled = True
         BtToHex_BW.IsEnabled = True
@@ -956,9 +954,10 @@ Partial Public Class MainWindow
             Throw New Win32Exception(Marshal.GetLastWin32Error())
         End If
 
+        Dim buffer As IntPtr = IntPtr.Zero
         Try
             Dim dataSize As Integer = Marshal.SizeOf(GetType(GET_LENGTH_INFORMATION))
-            Dim buffer As IntPtr = Marshal.AllocHGlobal(dataSize)
+            buffer = Marshal.AllocHGlobal(dataSize)
             Dim bytesReturned As UInteger = 0
 
             If DeviceIoControl(hFile, IOCTL_DISK_GET_LENGTH_INFO, IntPtr.Zero, 0, buffer, CUInt(dataSize), bytesReturned, IntPtr.Zero) Then
@@ -968,6 +967,7 @@ Partial Public Class MainWindow
                 Throw New Win32Exception(Marshal.GetLastWin32Error())
             End If
         Finally
+            Marshal.FreeHGlobal(buffer)
             CloseHandle(hFile)
         End Try
     End Function
@@ -1081,7 +1081,7 @@ Partial Public Class MainWindow
     End Function
 
     <DllImport("kernel32.dll", SetLastError:=True)>
-    Private Shared Function SetFilePointer(hFile As IntPtr, lDistanceToMove As Integer, lpDistanceToMoveHigh As IntPtr, dwMoveMethod As Integer) As Integer
+    Private Shared Function SetFilePointer(hFile As IntPtr, lDistanceToMove As UInteger, ByRef lpDistanceToMoveHigh As Integer, dwMoveMethod As Integer) As Integer
     End Function
 
     <DllImport("kernel32.dll", SetLastError:=True)>
@@ -1105,9 +1105,9 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Runs in two passes. First, ffmpeg converts every filled row into a 16bpp BMP under the TEMP
-    ''' folder. Then each BMP is encoded and written as a .txt beside it. Setting BtHexClickedBW
-    ''' here is what steers BuildPictureCli and ConvertFfmpeg to the TEMP path.
+    ''' Runs in two passes. First, ffmpeg converts every filled picture row into a 16bpp BMP under
+    ''' the TEMP folder. Then each BMP is encoded and written as a .txt beside it. Setting
+    ''' BtHexClickedBW here is what steers BuildPictureCli and ConvertFfmpeg to the TEMP path.
     ''' </summary>
     Private Async Sub BtToHex_BW_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles BtToHex_BW.Click
         BtHexClicked = 0
@@ -1179,10 +1179,23 @@ Partial Public Class MainWindow
                 BtToHex_BW.IsEnabled = False
 
                 ' Perform the conversion for the row
-                If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 0 Then
-                    BuildPictureCli(i)
-                End If
-                Await ConvertFfmpeg(i, 1)
+                Try
+                    If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 0 Then
+                        BuildPictureCli(i)
+                        Await ConvertFfmpeg(i, 1)
+                    Else
+                        ' Only picture rows are converted. An old BMP of the row is deleted, so the
+                        ' second pass reports the row instead of encoding a stale picture.
+                        EnsureHexOutputFile(i)
+                        EnableAll()
+                    End If
+                Catch ex As Exception
+                    ' Width or height that is not a number, or a missing ffmpeg or ffprobe, stops
+                    ' the run with a message.
+                    MsgBox("Conversion Error" + vbCrLf + ex.Message(), MsgBoxStyle.OkOnly, "Error")
+                    EnableAll()
+                    Exit Sub
+                End Try
 
             Next
 
@@ -1234,8 +1247,16 @@ Partial Public Class MainWindow
                 BtAddFile.IsEnabled = False
                 BtToHex_BW.IsEnabled = False
 
-                ' Reads the BMP that the first pass wrote to FileDirectoryOutHex(i).
-                ReadRgb565BmpRleEpd(FileDirectoryOutHex(i), pictureWidth, pictureHeight, TempBufferPrepareBw)
+                ' Reads the BMP that the first pass wrote to FileDirectoryOutHex(i). A row with no
+                ' readable BMP is reported, left unticked, and the next row follows.
+                Try
+                    ReadRgb565BmpRleEpd(FileDirectoryOutHex(i), pictureWidth, pictureHeight, TempBufferPrepareBw)
+                Catch ex As Exception
+                    MsgBox("FILE Error" + vbCrLf + ex.Message(), MsgBoxStyle.OkOnly, "Error")
+                    CheckBoxDictionary(checkBoxOkName).IsChecked = False
+                    EnableAll()
+                    Continue For
+                End Try
 
                 ' Prepare header for each file changing alias (not filename, only alias inside array of bytes)
                 TempBufferPrepareBw = "' " & pictureWidth.ToString() & "x" & pictureHeight.ToString() & vbCrLf + "Dim " + TextBoxDictionary(textBoxAliasName).Text + " As Flash8 = " + TempBufferPrepareBw + ""
@@ -1267,7 +1288,7 @@ Partial Public Class MainWindow
             ' Explorer is opened only if at least one row produced a file.
             If globalcounter > 0 Then
                 Dim tempstr As String
-                tempstr = Directory.GetCurrentDirectory()
+                tempstr = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 tempstr += "\TEMP"
                 Process.Start("explorer.exe", tempstr)
             End If
@@ -1287,100 +1308,102 @@ Partial Public Class MainWindow
 
         _isConverting = True
 
-        Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
-        Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
-        Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
-        Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
-        Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
-        Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
-        Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
-        Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
+        Try
+            Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
+            Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
+            Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
+            Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
+            Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
+            Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
+            Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
+            Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
 
-        ' The old output is deleted first, so the size check after the run cannot be satisfied by
-        ' a file left from an earlier run.
-        If BtHexClicked = 0 And BtHexClickedBW = 0 Then
-            EnsureOutputFile(DataRows)
-        ElseIf BtHexClicked = 1 Or BtHexClickedBW = 1 Then
-            EnsureHexOutputFile(DataRows)
-        End If
-
-        totalDuration = GetDuration(FileDirectoryIn(DataRows))
-        If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 1 Then
-            framerate = GetFrameRate(FileDirectoryIn(DataRows))
-        End If
-
-        ' ffmpeg.exe is looked up in the current working directory.
-        ffmpegpath = Path.Combine(Directory.GetCurrentDirectory(), "ffmpeg.exe")
-
-        If filetype = 1 Then  ' picture
-            sectorsTowrite = sectorsTowrite
-        ElseIf filetype = 2 Then   ' video
-            ' For video, the per-frame sector count becomes a total. A 320x240 frame is 300
-            ' sectors, so 10 s at 25 fps gives 75000.
-            sectorsTowrite = CLng(sectorsTowrite * totalDuration * framerate)
-        End If
-
-        ProgressBar1.Value = 0 ' Reset the progress bar
-
-        Using ffmpegProcess As New Process()
-            ffmpegProcess.StartInfo.FileName = ffmpegpath
-            ffmpegProcess.StartInfo.Arguments = Cli
-            ffmpegProcess.StartInfo.RedirectStandardOutput = True
-            ffmpegProcess.StartInfo.RedirectStandardError = True
-            ffmpegProcess.StartInfo.UseShellExecute = False
-            ffmpegProcess.StartInfo.CreateNoWindow = True
-
-            ' Add event handlers for OutputDataReceived and ErrorDataReceived events
-            If Button = 1 Then
-                AddHandler ffmpegProcess.OutputDataReceived, AddressOf UpdateProgressBar1
-                AddHandler ffmpegProcess.ErrorDataReceived, AddressOf UpdateProgressBar1
-            Else
-                AddHandler ffmpegProcess.OutputDataReceived, AddressOf UpdateProgressBar
-                AddHandler ffmpegProcess.ErrorDataReceived, AddressOf UpdateProgressBar
+            ' The old output is deleted first, so the size check after the run cannot be satisfied by
+            ' a file left from an earlier run.
+            If BtHexClicked = 0 And BtHexClickedBW = 0 Then
+                EnsureOutputFile(DataRows)
+            ElseIf BtHexClicked = 1 Or BtHexClickedBW = 1 Then
+                EnsureHexOutputFile(DataRows)
             End If
 
-            ffmpegProcess.Start()
-            ffmpegProcess.BeginOutputReadLine()
-            ' Both redirected streams are drained asynchronously so ffmpeg cannot stall on a full
-            ' pipe. Both feed the same progress handler.
-            ffmpegProcess.BeginErrorReadLine()
-
-            ' Wait for the process to exit
-            Await Task.Run(Sub() ffmpegProcess.WaitForExit())
-
-            ' Clean up resources
-            ffmpegProcess.CancelOutputRead()
-            ffmpegProcess.CancelErrorRead()
-
-            ' Check if the file has been created and its size is greater than zero
-            Dim outputFile As String = If(BtHexClicked = 1 Or BtHexClickedBW = 1, FileDirectoryOutHex(DataRows), FileDirectoryOut(DataRows))
-
-            ' Failure is reported only when ffmpeg exited non-zero and the output file is also
-            ' missing or empty. A non-zero exit that still produced data passes.
-            If Not (ffmpegProcess.ExitCode = 0 OrElse (File.Exists(outputFile) AndAlso New FileInfo(outputFile).Length > 0)) Then
-                MessageBox.Show("Conversion failed.")
+            totalDuration = GetDuration(FileDirectoryIn(DataRows))
+            If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 1 Then
+                framerate = GetFrameRate(FileDirectoryIn(DataRows))
             End If
 
-            ffmpegProcess.Dispose()
+            ' ffmpeg.exe is looked up in the current working directory.
+            ffmpegpath = Path.Combine(Directory.GetCurrentDirectory(), "ffmpeg.exe")
 
-            ' Enable controls of the row after conversion
-            If Button = 1 Then
-                TextBoxDictionary(textBoxInputName).IsEnabled = True
-                TextBoxDictionary(textBoxOutputName).IsEnabled = True
-                ComboBoxDictionary(comboBoxTypeName).IsEnabled = True
-                TextBoxDictionary(textBoxWidthName).IsEnabled = True
-                TextBoxDictionary(textBoxHeightName).IsEnabled = True
-                CheckBoxDictionary(checkBoxCropName).IsEnabled = True
-                TextBoxDictionary(textBoxAliasName).IsEnabled = True
-                BtAddFile.IsEnabled = True
-                BtToHex_BW.IsEnabled = True
-
-                ' The row is marked done whatever the outcome of the check above.
-                CheckBoxDictionary(checkBoxOkName).IsChecked = True
+            If filetype = 1 Then  ' picture
+                sectorsTowrite = sectorsTowrite
+            ElseIf filetype = 2 Then   ' video
+                ' For video, the per-frame sector count becomes a total. A 320x240 frame is 300
+                ' sectors, so 10 s at 25 fps gives 75000.
+                sectorsTowrite = CLng(sectorsTowrite * totalDuration * framerate)
             End If
-        End Using
 
-        _isConverting = False
+            ProgressBar1.Value = 0 ' Reset the progress bar
+
+            Using ffmpegProcess As New Process()
+                ffmpegProcess.StartInfo.FileName = ffmpegpath
+                ffmpegProcess.StartInfo.Arguments = Cli
+                ffmpegProcess.StartInfo.RedirectStandardOutput = True
+                ffmpegProcess.StartInfo.RedirectStandardError = True
+                ffmpegProcess.StartInfo.UseShellExecute = False
+                ffmpegProcess.StartInfo.CreateNoWindow = True
+
+                ' Add event handlers for OutputDataReceived and ErrorDataReceived events
+                If Button = 1 Then
+                    AddHandler ffmpegProcess.OutputDataReceived, AddressOf UpdateProgressBar1
+                    AddHandler ffmpegProcess.ErrorDataReceived, AddressOf UpdateProgressBar1
+                Else
+                    AddHandler ffmpegProcess.OutputDataReceived, AddressOf UpdateProgressBar
+                    AddHandler ffmpegProcess.ErrorDataReceived, AddressOf UpdateProgressBar
+                End If
+
+                ffmpegProcess.Start()
+                ffmpegProcess.BeginOutputReadLine()
+                ' Both redirected streams are drained asynchronously so ffmpeg cannot stall on a full
+                ' pipe. Both feed the same progress handler.
+                ffmpegProcess.BeginErrorReadLine()
+
+                ' Wait for the process to exit
+                Await Task.Run(Sub() ffmpegProcess.WaitForExit())
+
+                ' Clean up resources
+                ffmpegProcess.CancelOutputRead()
+                ffmpegProcess.CancelErrorRead()
+
+                ' Check if the file has been created and its size is greater than zero
+                Dim outputFile As String = If(BtHexClicked = 1 Or BtHexClickedBW = 1, FileDirectoryOutHex(DataRows), FileDirectoryOut(DataRows))
+
+                ' Failure is reported only when ffmpeg exited non-zero and the output file is also
+                ' missing or empty. A non-zero exit that still produced data passes.
+                If Not (ffmpegProcess.ExitCode = 0 OrElse (File.Exists(outputFile) AndAlso New FileInfo(outputFile).Length > 0)) Then
+                    MessageBox.Show("Conversion failed.")
+                End If
+
+                ffmpegProcess.Dispose()
+
+                ' Enable controls of the row after conversion
+                If Button = 1 Then
+                    TextBoxDictionary(textBoxInputName).IsEnabled = True
+                    TextBoxDictionary(textBoxOutputName).IsEnabled = True
+                    ComboBoxDictionary(comboBoxTypeName).IsEnabled = True
+                    TextBoxDictionary(textBoxWidthName).IsEnabled = True
+                    TextBoxDictionary(textBoxHeightName).IsEnabled = True
+                    CheckBoxDictionary(checkBoxCropName).IsEnabled = True
+                    TextBoxDictionary(textBoxAliasName).IsEnabled = True
+                    BtAddFile.IsEnabled = True
+                    BtToHex_BW.IsEnabled = True
+
+                    ' The row is marked done whatever the outcome of the check above.
+                    CheckBoxDictionary(checkBoxOkName).IsChecked = True
+                End If
+            End Using
+        Finally
+            _isConverting = False
+        End Try
 
     End Function
 
