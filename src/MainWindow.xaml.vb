@@ -110,7 +110,7 @@ Partial Public Class MainWindow
 
         ' Open a handle to the physical drive
         hFile = CreateFile("\\.\" & driveLetter.TrimEnd(), GENERIC_WRITE Or GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_WRITE_THROUGH, IntPtr.Zero)
-        If hFile = -1 Then
+        If hFile = INVALID_HANDLE_VALUE Then
             Console.WriteLine($"Error opening drive: {Marshal.GetLastWin32Error()}")
             Return Nothing
         End If
@@ -121,7 +121,7 @@ Partial Public Class MainWindow
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, FILE_BEGIN)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 Return Nothing
@@ -150,7 +150,7 @@ Partial Public Class MainWindow
     Public Function WriteRawDataToDisk(driveLetter As String, startByte As Long, data() As Byte, FileSizeOnSdCard As Integer) As Boolean
         ' Both values must be whole 512-byte sectors. Start 1024 with size 1536 passes; start 1000
         ' is refused before the drive is opened. data must hold at least FileSizeOnSdCard bytes.
-        If (startByte Mod 512 <> 0) OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
+        If (startByte Mod BytesPerSector <> 0) OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
             MsgBox("Raw writes must be 512-byte aligned.", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
             Return False
         End If
@@ -162,7 +162,7 @@ Partial Public Class MainWindow
 
         ' Open a handle to the physical drive
         hFile = CreateFile("\\.\" & driveLetter.TrimEnd(), GENERIC_WRITE Or GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_WRITE_THROUGH, IntPtr.Zero)
-        If hFile = -1 Then
+        If hFile = INVALID_HANDLE_VALUE Then
             Console.WriteLine($"Error opening drive: {Marshal.GetLastWin32Error()}")
             Return False
         End If
@@ -173,7 +173,7 @@ Partial Public Class MainWindow
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, FILE_BEGIN)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to write data.5", MsgBoxStyle.OkOnly, "Error")
@@ -181,7 +181,7 @@ Partial Public Class MainWindow
             End If
 
             ' Write data to the disk
-            If WriteFile(hFile, data, FileSizeOnSdCard, bytesWritten, 0) = False Then
+            If WriteFile(hFile, data, FileSizeOnSdCard, bytesWritten, IntPtr.Zero) = False Then
                 Console.WriteLine($"Error writing to drive: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to write data.6", MsgBoxStyle.OkOnly, "Error")
                 Return False
@@ -209,7 +209,7 @@ Partial Public Class MainWindow
     Public Function WriteRawDataToPhysicalDrive(physicalDriveNumber As Integer,
                                             startByte As Long,
                                             data() As Byte, FileSizeOnSdCard As Integer) As Boolean
-        If (startByte Mod 512 <> 0) OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
+        If (startByte Mod BytesPerSector <> 0) OrElse (FileSizeOnSdCard Mod BytesPerSector <> 0) Then
             MsgBox("Raw writes must be 512-byte aligned.", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly)
             Return False
         End If
@@ -222,7 +222,7 @@ Partial Public Class MainWindow
 
         ' Open a handle to the physical drive
         hFile = CreateFile(PhysicalDrivePath, GENERIC_WRITE Or GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, FILE_FLAG_WRITE_THROUGH, IntPtr.Zero)
-        If hFile = -1 Then
+        If hFile = INVALID_HANDLE_VALUE Then
             Console.WriteLine($"Error opening {PhysicalDrivePath}: {Marshal.GetLastWin32Error()}")
             Return False
         End If
@@ -233,7 +233,7 @@ Partial Public Class MainWindow
             Dim highPart As Integer = CInt((startByte >> 32) And &HFFFFFFFFL)
 
             ' Adjust the file pointer to the start location
-            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, &H0)
+            Dim result As Integer = SetFilePointer(hFile, lowPart, highPart, FILE_BEGIN)
             If result = -1 Then
                 Console.WriteLine($"Error setting file pointer: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to set write position.", MsgBoxStyle.OkOnly, "Error")
@@ -241,7 +241,7 @@ Partial Public Class MainWindow
             End If
 
             ' Write data to the disk
-            If WriteFile(hFile, data, FileSizeOnSdCard, bytesWritten, 0) = False Then
+            If WriteFile(hFile, data, FileSizeOnSdCard, bytesWritten, IntPtr.Zero) = False Then
                 Console.WriteLine($"Error writing to {PhysicalDrivePath}: {Marshal.GetLastWin32Error()}")
                 MsgBox("Failed to write data.", MsgBoxStyle.OkOnly, "Error")
                 Return False
@@ -950,7 +950,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Shared Function GetDriveSizeUsingDeviceIoControl(driveLetter As String) As Long
         Dim hFile As IntPtr = CreateFile("\\.\" & driveLetter.TrimEnd("\"c), GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
-        If hFile = New IntPtr(-1) Then
+        If hFile = New IntPtr(INVALID_HANDLE_VALUE) Then
             Throw New Win32Exception(Marshal.GetLastWin32Error())
         End If
 
