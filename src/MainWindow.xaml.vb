@@ -619,7 +619,7 @@ Partial Public Class MainWindow
                 TextBoxDictionary(TextBoxHeightName).Text = imgHeight.ToString()
             End If
         Catch ex As Exception
-            MsgBox("FILE Error" + vbNewLine + ex.Message(), MsgBoxStyle.OkOnly, "Error")
+            MsgBox("FILE Error" + vbCrLf + ex.Message(), MsgBoxStyle.OkOnly, "Error")
         End Try
     End Sub
 
