@@ -354,15 +354,15 @@ Partial Public Class MainWindow
     End Sub
 
     Public Sub EnableAll()
-        For DataRows As Integer = 0 To Me.DataRows - 1
-            Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
-            Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
-            Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
-            Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
-            Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
-            Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
-            Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
-            Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
+        For rowIndex As Integer = 0 To DataRows - 1
+            Dim textBoxInputName = "TextBoxInput" + rowIndex.ToString()
+            Dim textBoxOutputName = "TextBoxOutput" + rowIndex.ToString()
+            Dim comboBoxTypeName = "ComboBoxType" + rowIndex.ToString()
+            Dim textBoxWidthName = "TextBoxWidth" + rowIndex.ToString()
+            Dim textBoxHeightName = "TextBoxHeight" + rowIndex.ToString()
+            Dim checkBoxCropName = "CheckBoxCrop" + rowIndex.ToString()
+            Dim textBoxAliasName = "TextBoxAlias" + rowIndex.ToString()
+            Dim checkBoxOkName = "CheckBoxOk" + rowIndex.ToString()
 
             TextBoxDictionary(textBoxInputName).IsEnabled = True
             TextBoxDictionary(textBoxOutputName).IsEnabled = True
@@ -696,12 +696,12 @@ Partial Public Class MainWindow
     ''' subtitles dropped. sectorsTowrite here is per frame; ConvertFfmpeg multiplies it by duration
     ''' and frame rate.
     ''' </summary>
-    Public Sub BuildVideoCli(DataRows As Integer)
-        Dim TextBoxInputName As String = "TextBoxInput" & DataRows.ToString()
-        Dim TextBoxOutputName As String = "TextBoxOutput" & DataRows.ToString()
-        Dim TextBoxWidthName As String = "TextBoxWidth" & DataRows.ToString()
-        Dim TextBoxHeightName As String = "TextBoxHeight" & DataRows.ToString()
-        Dim CheckBoxCropName As String = "CheckBoxCrop" & DataRows.ToString()
+    Public Sub BuildVideoCli(rowIndex As Integer)
+        Dim TextBoxInputName As String = "TextBoxInput" & rowIndex.ToString()
+        Dim TextBoxOutputName As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim TextBoxWidthName As String = "TextBoxWidth" & rowIndex.ToString()
+        Dim TextBoxHeightName As String = "TextBoxHeight" & rowIndex.ToString()
+        Dim CheckBoxCropName As String = "CheckBoxCrop" & rowIndex.ToString()
         Dim sWidth, sHeight As String
         sWidth = TextBoxDictionary(TextBoxWidthName).Text
         sHeight = TextBoxDictionary(TextBoxHeightName).Text
@@ -709,9 +709,9 @@ Partial Public Class MainWindow
         filetype = 2 ' video
         Cli = ""
         If CheckBoxDictionary(CheckBoxCropName).IsChecked Then
-            Cli = "-v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',vflip,scale=" + sWidth + ":" + sHeight + """" + " -pix_fmt rgb565be -f rawvideo -an -sn " + """" + FileDirectoryOut(DataRows) + """" + " -progress pipe:1"
+            Cli = "-v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',vflip,scale=" + sWidth + ":" + sHeight + """" + " -pix_fmt rgb565be -f rawvideo -an -sn " + """" + FileDirectoryOut(rowIndex) + """" + " -progress pipe:1"
         Else
-            Cli = "-v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""vflip,scale=" + sWidth + ":" + sHeight + """" + " -pix_fmt rgb565be -f rawvideo -an -sn " + """" + FileDirectoryOut(DataRows) + """" + " -progress pipe:1"
+            Cli = "-v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""vflip,scale=" + sWidth + ":" + sHeight + """" + " -pix_fmt rgb565be -f rawvideo -an -sn " + """" + FileDirectoryOut(rowIndex) + """" + " -progress pipe:1"
         End If
     End Sub
 
@@ -720,12 +720,12 @@ Partial Public Class MainWindow
     ''' also sets sectorsTowrite to width * height * 2 / 512; for example, 296 x 128 gives 148.
     ''' Non-integer width or height text makes Integer.Parse throw.
     ''' </summary>
-    Public Sub BuildPictureCli(DataRows As Integer)
-        Dim TextBoxInputName As String = "TextBoxInput" & DataRows.ToString()
-        Dim TextBoxOutputName As String = "TextBoxOutput" & DataRows.ToString()
-        Dim TextBoxWidthName As String = "TextBoxWidth" & DataRows.ToString()
-        Dim TextBoxHeightName As String = "TextBoxHeight" & DataRows.ToString()
-        Dim CheckBoxCropName As String = "CheckBoxCrop" & DataRows.ToString()
+    Public Sub BuildPictureCli(rowIndex As Integer)
+        Dim TextBoxInputName As String = "TextBoxInput" & rowIndex.ToString()
+        Dim TextBoxOutputName As String = "TextBoxOutput" & rowIndex.ToString()
+        Dim TextBoxWidthName As String = "TextBoxWidth" & rowIndex.ToString()
+        Dim TextBoxHeightName As String = "TextBoxHeight" & rowIndex.ToString()
+        Dim CheckBoxCropName As String = "CheckBoxCrop" & rowIndex.ToString()
         Dim sWidth, sHeight As String
 
         sWidth = TextBoxDictionary(TextBoxWidthName).Text
@@ -736,16 +736,16 @@ Partial Public Class MainWindow
         ' In either hex mode the output goes to a TEMP folder beside the executable, keeping the
         ' file name chosen for the row.
         If BtHexClicked = 1 Or BtHexClickedBW = 1 Then
-            FileDirectoryOutHex(DataRows) = FileDirectoryOut(DataRows)
+            FileDirectoryOutHex(rowIndex) = FileDirectoryOut(rowIndex)
 
-            Dim originalfile As String = Path.GetFileName(FileDirectoryOutHex(DataRows))
+            Dim originalfile As String = Path.GetFileName(FileDirectoryOutHex(rowIndex))
             Dim newfile As String = Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "TEMP")
 
             If Not System.IO.Directory.Exists(newfile) Then
                 System.IO.Directory.CreateDirectory(newfile)
             End If
 
-            FileDirectoryOutHex(DataRows) = Path.Combine(newfile, originalfile)
+            FileDirectoryOutHex(rowIndex) = Path.Combine(newfile, originalfile)
 
         End If
         If BtHexClicked = 1 Then ' make temp image to disk with rgb565 format with ffmpeg, and read it back in to save it a hex 16 bit wide image to be used in embedded systems
@@ -754,26 +754,26 @@ Partial Public Class MainWindow
                 ' is relatively wider, the width becomes ih * W / H; otherwise the height becomes
                 ' iw * H / W. Example: 1920x1080 to 296x128 crops to 1920x830, which ffmpeg
                 ' centres by default, and then scales.
-                Cli = "-y -v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(rowIndex) + """" + " -progress pipe:1"
             Else
                 ' Nearest-neighbour scaling with dithering off makes every output pixel one source
                 ' pixel's colour, with no blending or dither noise added. rgb565le gives the 16bpp
                 ' little-endian pixels that the BMP readers expect.
-                Cli = "-y -v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(rowIndex) + """" + " -progress pipe:1"
             End If
         ElseIf BtHexClickedBW = 1 Then ' make temp image to disk with rgb565 format with ffmpeg, and read it back in to save it a hex 16 bit wide image to be used in embedded systems
             If CheckBoxDictionary(CheckBoxCropName).IsChecked Then
-                Cli = "-y -v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(rowIndex) + """" + " -progress pipe:1"
             Else
-                Cli = "-y -v error -i " + """" + FileDirectoryIn(DataRows) + """" + " -vf ""scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -i " + """" + FileDirectoryIn(rowIndex) + """" + " -vf ""scale=" + sWidth + ":" + sHeight + ":flags=neighbor+accurate_rnd+full_chroma_int:sws_dither=none,format=rgb565le"" -pix_fmt rgb565le -sws_dither none" + " -f image2 " + """" + FileDirectoryOutHex(rowIndex) + """" + " -progress pipe:1"
             End If
         Else
             ' Outside hex mode, the picture is laid over a solid GlobalColor canvas of the target
             ' size, so transparent areas come out in that colour.
             If CheckBoxDictionary(CheckBoxCropName).IsChecked Then
-                Cli = "-y -v error -f lavfi -i color=" + GlobalColor + ":s=" + sWidth + "x" + sHeight + " -i " + """" + FileDirectoryIn(DataRows) + """" + " -filter_complex ""[1:v]crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 " + """" + FileDirectoryOut(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" + GlobalColor + ":s=" + sWidth + "x" + sHeight + " -i " + """" + FileDirectoryIn(rowIndex) + """" + " -filter_complex ""[1:v]crop='if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih*" + sWidth + "/" + sHeight + ",iw):if(gte(iw/ih," + sWidth + "/" + sHeight + "),ih,iw*" + sHeight + "/" + sWidth + ")',scale=" + sWidth + ":" + sHeight + ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 " + """" + FileDirectoryOut(rowIndex) + """" + " -progress pipe:1"
             Else
-                Cli = "-y -v error -f lavfi -i color=" + GlobalColor + ":s=" + sWidth + "x" + sHeight + " -i " + """" + FileDirectoryIn(DataRows) + """" + " -filter_complex ""[1:v]scale=" + sWidth + ":" + sHeight + ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 " + """" + FileDirectoryOut(DataRows) + """" + " -progress pipe:1"
+                Cli = "-y -v error -f lavfi -i color=" + GlobalColor + ":s=" + sWidth + "x" + sHeight + " -i " + """" + FileDirectoryIn(rowIndex) + """" + " -filter_complex ""[1:v]scale=" + sWidth + ":" + sHeight + ",format=rgba[fg];[0:v][fg]overlay=0:0"" -pix_fmt rgb565le -f image2 " + """" + FileDirectoryOut(rowIndex) + """" + " -progress pipe:1"
             End If
         End If
     End Sub
@@ -781,15 +781,15 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Removes the previous output so ConvertFfmpeg's size check sees only this run's file.
     ''' </summary>
-    Private Sub EnsureOutputFile(DataRows As Integer)
-        If File.Exists(FileDirectoryOut(DataRows)) Then
-            File.Delete(FileDirectoryOut(DataRows))
+    Private Sub EnsureOutputFile(rowIndex As Integer)
+        If File.Exists(FileDirectoryOut(rowIndex)) Then
+            File.Delete(FileDirectoryOut(rowIndex))
         End If
     End Sub
 
-    Private Sub EnsureHexOutputFile(DataRows As Integer)
-        If File.Exists(FileDirectoryOutHex(DataRows)) Then
-            File.Delete(FileDirectoryOutHex(DataRows))
+    Private Sub EnsureHexOutputFile(rowIndex As Integer)
+        If File.Exists(FileDirectoryOutHex(rowIndex)) Then
+            File.Delete(FileDirectoryOutHex(rowIndex))
         End If
     End Sub
 
@@ -1299,7 +1299,7 @@ Partial Public Class MainWindow
     ''' Runs ffmpeg for one row using the Cli prepared beforehand. Button = 1 selects the 0..100
     ''' progress handler; any other value uses the 0..10 one.
     ''' </summary>
-    Private Async Function ConvertFfmpeg(DataRows As Integer, Button As Byte) As Task
+    Private Async Function ConvertFfmpeg(rowIndex As Integer, Button As Byte) As Task
         ' Only one ffmpeg run is allowed at a time. A second call returns at once without waiting.
         If _isConverting Then
             MessageBox.Show("Conversion is already in progress.")
@@ -1309,26 +1309,26 @@ Partial Public Class MainWindow
         _isConverting = True
 
         Try
-            Dim textBoxInputName = "TextBoxInput" + DataRows.ToString()
-            Dim textBoxOutputName = "TextBoxOutput" + DataRows.ToString()
-            Dim comboBoxTypeName = "ComboBoxType" + DataRows.ToString()
-            Dim textBoxWidthName = "TextBoxWidth" + DataRows.ToString()
-            Dim textBoxHeightName = "TextBoxHeight" + DataRows.ToString()
-            Dim checkBoxCropName = "CheckBoxCrop" + DataRows.ToString()
-            Dim textBoxAliasName = "TextBoxAlias" + DataRows.ToString()
-            Dim checkBoxOkName = "CheckBoxOk" + DataRows.ToString()
+            Dim textBoxInputName = "TextBoxInput" + rowIndex.ToString()
+            Dim textBoxOutputName = "TextBoxOutput" + rowIndex.ToString()
+            Dim comboBoxTypeName = "ComboBoxType" + rowIndex.ToString()
+            Dim textBoxWidthName = "TextBoxWidth" + rowIndex.ToString()
+            Dim textBoxHeightName = "TextBoxHeight" + rowIndex.ToString()
+            Dim checkBoxCropName = "CheckBoxCrop" + rowIndex.ToString()
+            Dim textBoxAliasName = "TextBoxAlias" + rowIndex.ToString()
+            Dim checkBoxOkName = "CheckBoxOk" + rowIndex.ToString()
 
             ' The old output is deleted first, so the size check after the run cannot be satisfied by
             ' a file left from an earlier run.
             If BtHexClicked = 0 And BtHexClickedBW = 0 Then
-                EnsureOutputFile(DataRows)
+                EnsureOutputFile(rowIndex)
             ElseIf BtHexClicked = 1 Or BtHexClickedBW = 1 Then
-                EnsureHexOutputFile(DataRows)
+                EnsureHexOutputFile(rowIndex)
             End If
 
-            totalDuration = GetDuration(FileDirectoryIn(DataRows))
+            totalDuration = GetDuration(FileDirectoryIn(rowIndex))
             If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 1 Then
-                framerate = GetFrameRate(FileDirectoryIn(DataRows))
+                framerate = GetFrameRate(FileDirectoryIn(rowIndex))
             End If
 
             ' ffmpeg.exe is looked up in the current working directory.
@@ -1375,7 +1375,7 @@ Partial Public Class MainWindow
                 ffmpegProcess.CancelErrorRead()
 
                 ' Check if the file has been created and its size is greater than zero
-                Dim outputFile As String = If(BtHexClicked = 1 Or BtHexClickedBW = 1, FileDirectoryOutHex(DataRows), FileDirectoryOut(DataRows))
+                Dim outputFile As String = If(BtHexClicked = 1 Or BtHexClickedBW = 1, FileDirectoryOutHex(rowIndex), FileDirectoryOut(rowIndex))
 
                 ' Failure is reported only when ffmpeg exited non-zero and the output file is also
                 ' missing or empty. A non-zero exit that still produced data passes.
