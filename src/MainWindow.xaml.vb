@@ -362,7 +362,6 @@ Partial Public Class MainWindow
             Dim textBoxHeightName = "TextBoxHeight" + rowIndex.ToString()
             Dim checkBoxCropName = "CheckBoxCrop" + rowIndex.ToString()
             Dim textBoxAliasName = "TextBoxAlias" + rowIndex.ToString()
-            Dim checkBoxOkName = "CheckBoxOk" + rowIndex.ToString()
 
             TextBoxDictionary(textBoxInputName).IsEnabled = True
             TextBoxDictionary(textBoxOutputName).IsEnabled = True
@@ -575,21 +574,20 @@ Partial Public Class MainWindow
 
                 ' Automatically set the ComboBoxType based on file type
                 ' Set the ComboBoxTypeX based on the detected type
-                Dim GetComboBoxTypeName As String = "ComboBoxType" + index.ToString()
                 ' FileAddress is filled first so SelectionChanged sees the row as non-empty. That
                 ' event fires only when the index changes, so the output names are also set again
                 ' below for a file of the same type.
                 If IsPictureType(fileExtension) Then
-                    ComboBoxDictionary(GetComboBoxTypeName).SelectedIndex = 0  ' to trigger combobox_selectionchanged
+                    ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 0  ' to trigger combobox_selectionchanged
                 ElseIf IsVideoType(fileExtension) Then
-                    ComboBoxDictionary(GetComboBoxTypeName).SelectedIndex = 1
+                    ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 1
                 Else
-                    ComboBoxDictionary(GetComboBoxTypeName).SelectedIndex = -1
+                    ComboBoxDictionary(comboBoxTypeName).SelectedIndex = -1
                 End If
 
                 ' update in case file is not fresh empty
 
-                If ComboBoxDictionary(GetComboBoxTypeName).SelectedIndex = 0 Then
+                If ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 0 Then
                     ' A .bmp input gets a "_NEW" suffix so the output path differs from the input.
                     If fileExtension = ".bmp" Then
                         FileDirectoryOut(index) = System.IO.Path.ChangeExtension(FileDirectoryIn(index), Nothing) + "_NEW.BMP"
@@ -600,7 +598,7 @@ Partial Public Class MainWindow
                         FileNameOut(index) = FileNameNoExtension(index) & ".BMP"
                         bFileBmp = 0
                     End If
-                ElseIf ComboBoxDictionary(GetComboBoxTypeName).SelectedIndex = 1 Then
+                ElseIf ComboBoxDictionary(comboBoxTypeName).SelectedIndex = 1 Then
                     FileDirectoryOut(index) = System.IO.Path.ChangeExtension(FileDirectoryIn(index), "RGB")
                     FileNameOut(index) = FileNameNoExtension(index) & ".RGB"
                 End If
@@ -697,8 +695,6 @@ Partial Public Class MainWindow
     ''' and frame rate.
     ''' </summary>
     Public Sub BuildVideoCli(rowIndex As Integer)
-        Dim TextBoxInputName As String = "TextBoxInput" & rowIndex.ToString()
-        Dim TextBoxOutputName As String = "TextBoxOutput" & rowIndex.ToString()
         Dim TextBoxWidthName As String = "TextBoxWidth" & rowIndex.ToString()
         Dim TextBoxHeightName As String = "TextBoxHeight" & rowIndex.ToString()
         Dim CheckBoxCropName As String = "CheckBoxCrop" & rowIndex.ToString()
@@ -721,8 +717,6 @@ Partial Public Class MainWindow
     ''' Non-integer width or height text makes Integer.Parse throw.
     ''' </summary>
     Public Sub BuildPictureCli(rowIndex As Integer)
-        Dim TextBoxInputName As String = "TextBoxInput" & rowIndex.ToString()
-        Dim TextBoxOutputName As String = "TextBoxOutput" & rowIndex.ToString()
         Dim TextBoxWidthName As String = "TextBoxWidth" & rowIndex.ToString()
         Dim TextBoxHeightName As String = "TextBoxHeight" & rowIndex.ToString()
         Dim CheckBoxCropName As String = "CheckBoxCrop" & rowIndex.ToString()
@@ -739,13 +733,13 @@ Partial Public Class MainWindow
             FileDirectoryOutHex(rowIndex) = FileDirectoryOut(rowIndex)
 
             Dim originalfile As String = Path.GetFileName(FileDirectoryOutHex(rowIndex))
-            Dim newfile As String = Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "TEMP")
+            Dim tempDirectory As String = Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "TEMP")
 
-            If Not System.IO.Directory.Exists(newfile) Then
-                System.IO.Directory.CreateDirectory(newfile)
+            If Not System.IO.Directory.Exists(tempDirectory) Then
+                System.IO.Directory.CreateDirectory(tempDirectory)
             End If
 
-            FileDirectoryOutHex(rowIndex) = Path.Combine(newfile, originalfile)
+            FileDirectoryOutHex(rowIndex) = Path.Combine(tempDirectory, originalfile)
 
         End If
         If BtHexClicked = 1 Then ' make temp image to disk with rgb565 format with ffmpeg, and read it back in to save it a hex 16 bit wide image to be used in embedded systems
